@@ -27,6 +27,10 @@ Friend Module MiseAJour
 	' éviter toute attente indéfinie en cas de réseau lent ou défaillant.
 	Private ReadOnly ClientHttp As New HttpClient() With {.Timeout = TimeSpan.FromMinutes(2)}
 
+	' Adresse du serveur de mise à jour, lue une fois dans la variable
+	' d'environnement IXTETIA_SERVEUR, à défaut le serveur officiel.
+	Private ReadOnly AdresseServeur As String = If(Environment.GetEnvironmentVariable("IXTETIA_SERVEUR"), "https://www.ellalia.example/IxteTia/")
+
 	' Action WINTRUST_ACTION_GENERIC_VERIFY_V2 (vérification Authenticode,
 	' source : WinTrust.h).
 	Private ReadOnly WINTRUST_ACTION_GENERIC_VERIFY_V2 As Guid = New Guid("00AAC56B-CD44-11d0-8CC2-00C04FC295EE")
@@ -160,7 +164,7 @@ Friend Module MiseAJour
 	Private Async Function MettreAJour(ByVal CheminExecutable As String) As Task
 		' 1. Lire la dernière version sur le serveur (réponse en texte brut,
 		'    contenant seulement le numéro de version).
-		Dim texteServeur = Await ClientHttp.GetStringAsync("https://www.ellalia.example/IxteTia/version.txt")
+		Dim texteServeur = Await ClientHttp.GetStringAsync(AdresseServeur & "version.txt")
 		' Trim removes surrounding whitespace and line breaks that would make TryParse fail.
 		Dim textenormalise = texteServeur.Trim()
 		Dim versionServeur As Version = Nothing
@@ -176,7 +180,7 @@ Friend Module MiseAJour
 		Dim cheminNouveau As String = CheminExecutable & ".nouveau"
 		Try
 			Using reponse = Await ClientHttp.GetAsync(
-				"https://www.ellalia.example/IxteTia/IxteTia.exe")
+				AdresseServeur & "IxteTia.exe")
 				If Not reponse.IsSuccessStatusCode Then Return
 
 				' Longueur annoncée par le serveur : détecte une réponse incomplète.
