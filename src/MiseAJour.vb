@@ -20,7 +20,7 @@ Friend Module MiseAJour
 
 	' API native de vérification de signature Authenticode.
 	<DllImport("wintrust.dll", EntryPoint:="WinVerifyTrust")>
-	Private Function WinVerifyTrust(ByVal p0 As IntPtr, ByRef p1 As Guid, ByRef p2 As WINTRUST_DATA) As Integer
+	Private Function WinVerifyTrust(ByVal hWnd As IntPtr, ByRef pgActionID As Guid, ByRef pWVTData As WINTRUST_DATA) As Integer
 	End Function
 
 	' Client HTTP unique partagé, avec un délai d'attente explicite pour
