@@ -97,10 +97,10 @@ Friend Module MiseAJour
 	' Lance la vérification native de signature Authenticode, sans interface
 	' utilisateur et sans consultation des listes de révocation.
 	Private Function SignatureWindowsValide(ByVal cheminFichier As String) As Boolean
-		Dim fichier = Marshal.StringToHGlobalUni(cheminFichier)
+		Dim pcheminFichier = Marshal.StringToHGlobalUni(cheminFichier)
 		Dim infosFichier As New WINTRUST_FILE_INFO() With {
 			.cbStruct = CUInt(Marshal.SizeOf(Of WINTRUST_FILE_INFO)()),
-			.pcwszFilePath = fichier
+			.pcwszFilePath = pcheminFichier
 		}
 		Dim pinfosFichier = Marshal.AllocHGlobal(Marshal.SizeOf(Of WINTRUST_FILE_INFO)())
 		Try
@@ -110,7 +110,7 @@ Friend Module MiseAJour
 
 			' UI choice 2 shows no dialog, union choice 1 selects pFile, and state action 0 keeps
 			' no state handle, so no closing call is needed afterwards.
-			Dim resultat As New WINTRUST_DATA() With {
+			Dim donneesVerification As New WINTRUST_DATA() With {
 				.cbStruct = CUInt(Marshal.SizeOf(Of WINTRUST_DATA)()),
 				.dwUIChoice = 2,
 				.fdwRevocationChecks = 1,
@@ -119,12 +119,12 @@ Friend Module MiseAJour
 				.dwStateAction = 0
 			}
 
-			Return WinVerifyTrust(IntPtr.Zero, WINTRUST_ACTION_GENERIC_VERIFY_V2, resultat) = 0 ' Zero = S_OK = signature vérifiée
+			Return WinVerifyTrust(IntPtr.Zero, WINTRUST_ACTION_GENERIC_VERIFY_V2, donneesVerification) = 0 ' Zero = S_OK = signature vérifiée
 		Finally
 			' Both native blocks must stay allocated until WinVerifyTrust returns. The structure
 			' holds only plain fields, so FreeHGlobal alone releases it.
 			Marshal.FreeHGlobal(pinfosFichier)
-			Marshal.FreeHGlobal(fichier)
+			Marshal.FreeHGlobal(pcheminFichier)
 		End Try
 	End Function
 
