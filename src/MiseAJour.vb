@@ -133,14 +133,14 @@ Friend Module MiseAJour
 		Try
 			' Ne jamais mettre à jour si ce n'est pas une exécution officielle.
 			Dim cheminExecutable = Process.GetCurrentProcess().MainModule.FileName
-			Dim debutCheminExecutable = CheminInstalle()
+			Dim cheminOfficiel = CheminInstalle()
 			' Both paths go through GetFullPath so differently written paths compare equal. The
 			' comparison ignores case, as Windows paths do.
-			If Not String.Equals(IO.Path.GetFullPath(cheminExecutable), IO.Path.GetFullPath(debutCheminExecutable),
+			If Not String.Equals(IO.Path.GetFullPath(cheminExecutable), IO.Path.GetFullPath(cheminOfficiel),
 								 StringComparison.OrdinalIgnoreCase) Then Return
 
 			' Verrouille l'exécution (un seul launcher du poste met à jour).
-			Dim cheminVerrou = debutCheminExecutable & ".verrou"
+			Dim cheminVerrou = cheminOfficiel & ".verrou"
 			Dim verrou As IO.FileStream
 			Try
 				' FileShare.None makes a second open fail with IOException, so only one launcher
@@ -154,7 +154,7 @@ Friend Module MiseAJour
 			End Try
 
 			Using verrou
-				Await MettreAJour(debutCheminExecutable)
+				Await MettreAJour(cheminOfficiel)
 			End Using
 		Catch
 			' En cas d'échec quelconque : on lance tout de même la version en place.
