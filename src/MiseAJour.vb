@@ -165,11 +165,10 @@ Friend Module MiseAJour
 		' 1. Lire la dernière version sur le serveur (réponse en texte brut,
 		'    contenant seulement le numéro de version).
 		Dim texteServeur = Await ClientHttp.GetStringAsync(AdresseServeur & "version.txt")
-		' Trim removes surrounding whitespace and line breaks that would make TryParse fail.
-		Dim textenormalise = texteServeur.Trim()
 		Dim versionServeur As Version = Nothing
+		' Trim removes surrounding whitespace and line breaks that would make TryParse fail.
 		' Unreadable text or a version not strictly newer stops here, before any download.
-		If Not Version.TryParse(textenormalise, versionServeur) OrElse
+		If Not Version.TryParse(texteServeur.Trim(), versionServeur) OrElse
 		   Normaliser(versionServeur) <= Normaliser(VersionCourante) Then
 			Return
 		End If
